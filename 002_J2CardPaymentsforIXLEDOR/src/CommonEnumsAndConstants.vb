@@ -16,7 +16,10 @@ Public Module CommonEnumsAndConstants
     Public Enum enumLogType As Integer
         Message = 1
         Warning = 2
+        Informational = 3
+        Success = 4
         [Error] = 9
+        Exception = 10
     End Enum
 
 End Module

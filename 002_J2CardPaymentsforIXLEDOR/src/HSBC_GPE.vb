@@ -8,6 +8,7 @@ Imports J2_Card_Payments_for_IXLEDOR.GPEProtocol
 
 ''' <summary>Serves as a communication layer between VB6 Apps and HSBC's GPE.</summary>
 <ComSourceInterfaces(GetType(iTrustXPayEvents))>
+<Guid("2A741886-F7E6-41EB-86B0-E1302A62E3C0")>
 <ClassInterface(ClassInterfaceType.AutoDual), ProgId("J2CardPayments.HSBCGPE")>
 Public Class HSBC_GPE
 
@@ -18,7 +19,7 @@ Public Class HSBC_GPE
     Public Event Progress As delProgress
 
     ''' <summary>
-    ''' enumLogType widens to Integer, so COM clients receive 1, 2 or 9.
+    ''' enumLogType widens to Integer, so COM clients receive 1, 2, 3, 9 or 10.
     ''' </summary>
     Private Sub HSBC_GPE_LogData(LogType As CommonEnumsAndConstants.enumLogType, strMessage As String) _
     Handles _GPEProtocol.LogData
@@ -26,7 +27,7 @@ Public Class HSBC_GPE
     End Sub
 
     ''' <summary>
-    ''' Progress statuses also use enumLogType, so the StatusType values are 1, 2 or 9.
+    ''' Progress statuses also use enumLogType, so the StatusType values are 2, 4 or 9.
     ''' </summary>
     Private Sub HSBC_GPE_Progress(StatusType As CommonEnumsAndConstants.enumLogType, strMessage As String) _
     Handles _GPEProtocol.Progress
@@ -213,6 +214,22 @@ Public Class HSBC_GPE
 
         End Get
     End Property
+
+    ''' <summary>
+    ''' Runs a sale, or a refund when lReturns is True, against the GPE terminal; the properties
+    ''' above then read its result.
+    ''' </summary>
+    Public Function GetAuthorisation(lReturns As Boolean) As Boolean
+        Return _GPEProtocol.GetAuthorisation(lReturns)
+    End Function
+
+    ''' <summary>
+    ''' Reverses the last authorised transaction; Progress reports whether the terminal
+    ''' authorised the reversal.
+    ''' </summary>
+    Public Function GetReversal() As Boolean
+        Return _GPEProtocol.GetReversal()
+    End Function
 
     ''' <summary>
     ''' Runs during COM registration of the assembly.

@@ -1,5 +1,6 @@
 Imports System.Runtime.InteropServices
 
+<Guid("4C54C050-F29C-49EC-8046-498F443E4BA4")>
 <ClassInterface(ClassInterfaceType.AutoDual), ProgId("IBSHelper")>
 Public Class IBS_Helper
 

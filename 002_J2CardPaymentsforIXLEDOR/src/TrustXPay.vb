@@ -10,6 +10,7 @@ Imports System.Xml.Linq
 ''' COM clients create this by ProgId. AutoDual exposes every public member for early and late
 ''' binding, so renaming or reordering members changes what clients see.
 ''' </summary>
+<Guid("A45F6266-BC95-422C-9668-8B0946127DE4")>
 <ClassInterface(ClassInterfaceType.AutoDual), ProgId("J2CardPayments.TrustXPay")>
 Public Class TrustXPay
 
@@ -217,6 +218,29 @@ Public Class TrustXPay
         End Get
     End Property
 
+
+    ''' <summary>
+    ''' Runs a sale, or a refund when lReturns is True, against the card server; the properties
+    ''' above then read its result.
+    ''' </summary>
+    Public Function GetAuthorisation(lReturns As Boolean) As Boolean
+        Return _XPayProtocol.GetAuthorisation(lReturns)
+    End Function
+
+    ''' <summary>
+    ''' Reverses the last authorised sale of the preceding GetAuthorisation.
+    ''' </summary>
+    Public Function GetReversal(lReturns As Boolean) As Boolean
+        Return _XPayProtocol.GetReversal(lReturns)
+    End Function
+
+    ''' <summary>
+    ''' Hands the protocol object's Progress on to COM clients as a plain integer status.
+    ''' </summary>
+    Private Sub TrustXPay_Progress(StatusType As CommonEnumsAndConstants.enumLogType, strMessage As String) _
+    Handles _XPayProtocol.Progress
+        RaiseEvent Progress(StatusType, strMessage)
+    End Sub
 
     ''' <summary>
     ''' Runs when the assembly is registered for COM; the shared helper writes the registration.
