@@ -1,0 +1,40 @@
+' The dialogues, the card server's menu among them, share one screen, so no two tests run at once.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>What a test saw of a dialogue before it clicked one of its buttons.</summary>
+Public Class SeenDialogue
+    Public Caption As String
+    Public Texts As New List(Of String)
+    Public Buttons As New List(Of String)
+    Public HasIcon As Boolean
+End Class
+
+''' <summary>Plays the cashier: waits for the dialogue to show, notes it and clicks a button.</summary>
+Public Module ScreenHelper
+
+    Private Function AllControls(oParent As Control) As IEnumerable(Of Control)
+        Return oParent.Controls.Cast(Of Control).SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+    Public Function ClickWhenShown(sButton As String) As Task(Of SeenDialogue)
+        Return Task.Run(Function()
+                            Dim oSeen As New SeenDialogue
+                            Do
+                                Dim oForm As Form = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible)
+                                If oForm IsNot Nothing Then
+                                    oForm.Invoke(Sub()
+                                                     Dim oControls = AllControls(oForm).Where(Function(c) c.Visible).ToList
+                                                     oSeen.Caption = oForm.Text
+                                                     oSeen.Texts = oControls.OfType(Of Label).Select(Function(l) l.Text).ToList
+                                                     oSeen.Buttons = oControls.OfType(Of Button).Select(Function(b) b.Text).ToList
+                                                     oSeen.HasIcon = oControls.OfType(Of PictureBox).Any(Function(p) p.Image IsNot Nothing)
+                                                     oControls.OfType(Of Button).First(Function(b) b.Text = sButton).PerformClick()
+                                                 End Sub)
+                                    Return oSeen
+                                End If
+                                Thread.Sleep(50)
+                            Loop
+                        End Function)
+    End Function
+
+End Module
