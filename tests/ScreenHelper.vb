@@ -38,3 +38,45 @@ Public Module ScreenHelper
     End Function
 
 End Module
+
+''' <summary>Plays the cashier at the keyboard: holds or lets go Left Ctrl + Shift through the X test extension.</summary>
+Public Module KeyboardHelper
+
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XOpenDisplay(name As IntPtr) As IntPtr
+    End Function
+
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XKeysymToKeycode(display As IntPtr, keysym As IntPtr) As Byte
+    End Function
+
+    <Runtime.InteropServices.DllImport("libX11.so.6")>
+    Private Function XFlush(display As IntPtr) As Integer
+    End Function
+
+    <Runtime.InteropServices.DllImport("libXtst.so.6")>
+    Private Function XTestFakeKeyEvent(display As IntPtr, keycode As UInteger, isPress As Boolean, delay As IntPtr) As Integer
+    End Function
+
+    Public Sub HoldCancelKeys(isDown As Boolean)
+        Dim oDisplay As IntPtr = XOpenDisplay(IntPtr.Zero)
+        For Each iKeysym In {&HFFE3, &HFFE1}
+            XTestFakeKeyEvent(oDisplay, XKeysymToKeycode(oDisplay, New IntPtr(iKeysym)), isDown, IntPtr.Zero)
+        Next
+        XFlush(oDisplay)
+    End Sub
+
+    ''' <summary>Holds the keys a little after the call starts waiting, and lets them go when it has ended.</summary>
+    Public Function CancelWhileWaiting(oCall As Func(Of Boolean)) As Boolean
+        Dim oRun As Task(Of Boolean) = Task.Run(oCall)
+        Thread.Sleep(700)
+        HoldCancelKeys(True)
+        Try
+            Assert.True(oRun.Wait(10000), "The call went on waiting.")
+            Return oRun.Result
+        Finally
+            HoldCancelKeys(False)
+        End Try
+    End Function
+
+End Module
