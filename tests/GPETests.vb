@@ -21,7 +21,7 @@ Public Class GPETests
     End Function
 
     ''' <summary>A listener of the test's own that reads the request and answers with the bytes given, or nothing.</summary>
-    Private Shared Function StartOwnTerminal(aReply As Byte()) As Integer
+    Friend Shared Function StartOwnTerminal(aReply As Byte()) As Integer
         Dim oListener As New TcpListener(IPAddress.Loopback, 0)
         oListener.Start()
         Task.Run(Sub()
