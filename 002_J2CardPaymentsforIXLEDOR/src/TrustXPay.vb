@@ -11,6 +11,7 @@ Imports System.Xml.Linq
 ''' binding, so renaming or reordering members changes what clients see.
 ''' </summary>
 <Guid("A45F6266-BC95-422C-9668-8B0946127DE4")>
+<ComSourceInterfaces(GetType(iTrustXPayEvents))>
 <ClassInterface(ClassInterfaceType.AutoDual), ProgId("J2CardPayments.TrustXPay")>
 Public Class TrustXPay
 
