@@ -49,9 +49,8 @@ Public Class DialogueTests
     End Sub
 
     <Fact>
-    Public Sub GenDialogue_ShowsMessageObjectsAndTimesOutWithNone()
-        Dim oMessage As New myDialogueMessage With {.MessageText = "Wait", .Icon = DialogueIcon.None}
-        oMessage.MessageObjects.Add(New Label With {.Text = "Extra"})
+    Public Sub GenDialogue_TimesOutWithNone()
+        Dim oMessage As New myDialogueMessage With {.MessageText = "Wait"}
         Dim oStarted = Date.Now
         Assert.Equal(DialogResult.None, GenDialogue(oMessage, Nothing, 300))
         Assert.InRange((Date.Now - oStarted).TotalMilliseconds, 250, 5000)

@@ -19,7 +19,8 @@ Public Class HSBC_GPE
     Public Event Progress As delProgress
 
     ''' <summary>
-    ''' enumLogType widens to Integer, so COM clients receive 1, 2, 3, 9 or 10.
+    ''' enumLogType widens to Integer, so COM clients receive 3 (Informational), 9 (Error) or
+    ''' 10 (Exception).
     ''' </summary>
     Private Sub HSBC_GPE_LogData(LogType As CommonEnumsAndConstants.enumLogType, strMessage As String) _
     Handles _GPEProtocol.LogData
