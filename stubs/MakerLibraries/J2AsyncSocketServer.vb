@@ -48,10 +48,12 @@ Namespace J2_Async_Socket_Listener.J2AsyncSocketServer
         Public Sub [Stop]()
             _IsListening = False
             _Listener?.Close()
+            Dim oThreads As Thread()
             SyncLock _Clients
                 _Clients.ForEach(Sub(c) c.Close())
+                oThreads = _Threads.ToArray
             End SyncLock
-            For Each t In _Threads.ToArray
+            For Each t In oThreads
                 If t IsNot Thread.CurrentThread Then t.Join(2000)
             Next
         End Sub
