@@ -49,13 +49,13 @@ Module ISO
 		''' set when these tokens are built.
 		''' </summary>
 		Shared Sub New()
-			Member_Carriage_Start = New Token(Token.enumTokenType.[Single], {CHR_CARRIAGE_START})
-			Member_Carriage_End = New Token(Token.enumTokenType.[Single], {CHR_CARRIAGE_END})
+			Member_Carriage_Start = New Token(Token.enumTokenType.[Single], CHR_CARRIAGE_START)
+			Member_Carriage_End = New Token(Token.enumTokenType.[Single], CHR_CARRIAGE_END)
 
-			Member_Fs_Start = New Token(Token.enumTokenType.[Single], {CHR_FS_START})
-			Member_Fs_End = New Token(Token.enumTokenType.[Single], {CHR_FS_END})
-			Member_Record_Start = New Token(Token.enumTokenType.[Single], {CHR_RECORD_START})
-			Member_Record_End = New Token(Token.enumTokenType.[Single], {CHR_RECORD_END})
+			Member_Fs_Start = New Token(Token.enumTokenType.[Single], CHR_FS_START)
+			Member_Fs_End = New Token(Token.enumTokenType.[Single], CHR_FS_END)
+			Member_Record_Start = New Token(Token.enumTokenType.[Single], CHR_RECORD_START)
+			Member_Record_End = New Token(Token.enumTokenType.[Single], CHR_RECORD_END)
 
 			' Start and End alias the carriage tokens; they refer to the same instances.
 			Member_Start = Member_Carriage_Start
