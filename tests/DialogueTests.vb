@@ -8,6 +8,7 @@ Public Class DialogueTests
         Assert.Equal({"Heading", "Continue?"}, oSeen.Result.Texts)
         Assert.Equal({"Yes", "No"}, oSeen.Result.Buttons)
         Assert.True(oSeen.Result.HasIcon)
+        Assert.True(oSeen.Result.Form.IsDisposed)
     End Sub
 
     <Fact>
@@ -64,6 +65,8 @@ Public Class DialogueTests
         Assert.Equal(DialogResult.OK, oMessage.GetDialogueAnswer())
         Assert.False(oSeen.Result.HasIcon)
         Assert.Contains("Extra", oSeen.Result.Texts)
+        ' The caller's own controls outlive the dialogue.
+        Assert.False(CType(oMessage.MessageObjects(0), Label).IsDisposed)
     End Sub
 
     <Fact>

@@ -7,6 +7,7 @@ Public Class SeenDialogue
     Public Texts As New List(Of String)
     Public Buttons As New List(Of String)
     Public HasIcon As Boolean
+    Public Form As Form
 End Class
 
 ''' <summary>Plays the cashier: waits for the dialogue to show, notes it and clicks a button.</summary>
@@ -24,6 +25,7 @@ Public Module ScreenHelper
                                 If oForm IsNot Nothing Then
                                     oForm.Invoke(Sub()
                                                      Dim oControls = AllControls(oForm).Where(Function(c) c.Visible).ToList
+                                                     oSeen.Form = oForm
                                                      oSeen.Caption = oForm.Text
                                                      oSeen.Texts = oControls.OfType(Of Label).Select(Function(l) l.Text).ToList
                                                      oSeen.Buttons = oControls.OfType(Of Button).Select(Function(b) b.Text).ToList

@@ -83,95 +83,101 @@ Public Module modDialogues
 
             Try
 
-                Dim oDialogue As New Dialogue
+                Using oDialogue As New Dialogue
 
-                If TimeoutMilliSeconds.HasValue Then
-                    ' A zero or negative value means no timeout. CInt rounds a Decimal to the
-                    ' nearest even integer, so 2500.5 becomes 2500 and 2501.5 becomes 2502. Values
-                    ' above Int32.MaxValue throw OverflowException, which the general catch below
-                    ' handles.
-                    If TimeoutMilliSeconds > 0 Then oDialogue.SetTimeout(CInt(TimeoutMilliSeconds.Value))
-                End If
-
-                ' Only Nothing falls back to the assembly name. An empty string gives an empty
-                ' caption.
-                oDialogue.Text = If(DialogueMessage.WindowHeader Is Nothing,
-                                    My.Application.Info.AssemblyName,
-                                    DialogueMessage.WindowHeader)
-
-                If DialogueMessage.HeadingText.IsNullOrEmpty Then
-                    oDialogue.lblDialogue0.Visible = False
-                Else
-                    oDialogue.lblDialogue0.Text = DialogueMessage.HeadingText
-                    oDialogue.lblDialogue0.Font = DialogueMessage.HeadingFont
-                    oDialogue.lblDialogue0.ForeColor = DialogueMessage.HeadingColour
-                End If
-
-                If DialogueMessage.MessageText.IsNullOrEmpty Then
-                    oDialogue.lblDialogue1.Visible = False
-                Else
-                    oDialogue.lblDialogue1.Text = DialogueMessage.MessageText
-                    oDialogue.lblDialogue1.Font = DialogueMessage.MessageFont
-                    oDialogue.lblDialogue1.ForeColor = DialogueMessage.MessageColour
-                End If
-
-                For Each oMsgObject In DialogueMessage.MessageObjects
-
-                    ' Every entry must be a Control, or the cast throws and the general catch
-                    ' handles it. Adding a control moves it off any earlier parent.
-                    oDialogue.FlowLayoutPanel1.Controls.Add(CType(oMsgObject, System.Windows.Forms.Control))
-
-                Next
-
-                oDialogue.icoDialogue.Image = GetDialogueIcon(DialogueMessage.Icon)
-
-                ' This also changes the caller's message: Buttons stays OK after the call.
-                If DialogueMessage.Buttons = 0 AndAlso
-                    DialogueMessage.ButtonsCustomText.Count = 0 Then
-
-                    DialogueMessage.Buttons = DialogueButtons.OK
-
-                End If
-
-                ' When any custom text is present, the Buttons flags are not read at all and only
-                ' the dictionary entries become buttons. ExceptionEMail passes OK, Cancel and
-                ' Retry as flags but gets four buttons, including Ignore as "Explain the Error".
-                If DialogueMessage.ButtonsCustomText.Count = 0 Then
-
-                    ' These entries are written into the caller's message. Showing the same
-                    ' message again finds Count above zero and adds nothing, so no duplicate keys
-                    ' are raised.
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Yes)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Yes, "Yes")
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.No)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.No, "No")
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Cancel)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Cancel, "Cancel")
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.OK)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.OK, "OK")
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Abort)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Abort, "Abort")
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Ignore)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Ignore, "Ignore")
-                    If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Retry)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Retry, "Retry")
-
-                End If
-
-                oDialogue.AddButtons(DialogueMessage.ButtonsCustomText)
-
-                ' The owner is chosen in this order: explicit parent, active MDI child, desktop.
-                ' With no owner the window is made TopMost so that it is not left behind other
-                ' windows.
-                If oParentForm IsNot Nothing Then
-                    ans = oDialogue.ShowDialog(oParentForm)
-                ElseIf (oApp IsNot Nothing AndAlso oApp.AppDesktop IsNot Nothing) Then
-                    If oApp.AppDesktop.ActiveMdiChild IsNot Nothing Then
-                        ans = oDialogue.ShowDialog(oApp.AppDesktop.ActiveMdiChild)
-                    Else
-                        ans = oDialogue.ShowDialog(oApp.AppDesktop)
+                    If TimeoutMilliSeconds.HasValue Then
+                        ' A zero or negative value means no timeout. CInt rounds a Decimal to the
+                        ' nearest even integer, so 2500.5 becomes 2500 and 2501.5 becomes 2502. Values
+                        ' above Int32.MaxValue throw OverflowException, which the general catch below
+                        ' handles.
+                        If TimeoutMilliSeconds > 0 Then oDialogue.SetTimeout(CInt(TimeoutMilliSeconds.Value))
                     End If
-                Else
-                    oDialogue.TopMost = True
-                    ans = oDialogue.ShowDialog()
-                End If
 
-                ' A timeout gives None, the same answer as a session that is not interactive.
-                ' Callers such as YesNo then get neither Yes nor No.
-                If oDialogue.TimedOut Then ans = DialogResult.None
+                    ' Only Nothing falls back to the assembly name. An empty string gives an empty
+                    ' caption.
+                    oDialogue.Text = If(DialogueMessage.WindowHeader Is Nothing,
+                                        My.Application.Info.AssemblyName,
+                                        DialogueMessage.WindowHeader)
+
+                    If DialogueMessage.HeadingText.IsNullOrEmpty Then
+                        oDialogue.lblDialogue0.Visible = False
+                    Else
+                        oDialogue.lblDialogue0.Text = DialogueMessage.HeadingText
+                        oDialogue.lblDialogue0.Font = DialogueMessage.HeadingFont
+                        oDialogue.lblDialogue0.ForeColor = DialogueMessage.HeadingColour
+                    End If
+
+                    If DialogueMessage.MessageText.IsNullOrEmpty Then
+                        oDialogue.lblDialogue1.Visible = False
+                    Else
+                        oDialogue.lblDialogue1.Text = DialogueMessage.MessageText
+                        oDialogue.lblDialogue1.Font = DialogueMessage.MessageFont
+                        oDialogue.lblDialogue1.ForeColor = DialogueMessage.MessageColour
+                    End If
+
+                    For Each oMsgObject In DialogueMessage.MessageObjects
+
+                        ' Every entry must be a Control, or the cast throws and the general catch
+                        ' handles it. Adding a control moves it off any earlier parent.
+                        oDialogue.FlowLayoutPanel1.Controls.Add(CType(oMsgObject, System.Windows.Forms.Control))
+
+                    Next
+
+                    oDialogue.icoDialogue.Image = GetDialogueIcon(DialogueMessage.Icon)
+
+                    ' This also changes the caller's message: Buttons stays OK after the call.
+                    If DialogueMessage.Buttons = 0 AndAlso
+                        DialogueMessage.ButtonsCustomText.Count = 0 Then
+
+                        DialogueMessage.Buttons = DialogueButtons.OK
+
+                    End If
+
+                    ' When any custom text is present, the Buttons flags are not read at all and only
+                    ' the dictionary entries become buttons. ExceptionEMail passes OK, Cancel and
+                    ' Retry as flags but gets four buttons, including Ignore as "Explain the Error".
+                    If DialogueMessage.ButtonsCustomText.Count = 0 Then
+
+                        ' These entries are written into the caller's message. Showing the same
+                        ' message again finds Count above zero and adds nothing, so no duplicate keys
+                        ' are raised.
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Yes)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Yes, "Yes")
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.No)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.No, "No")
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Cancel)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Cancel, "Cancel")
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.OK)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.OK, "OK")
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Abort)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Abort, "Abort")
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Ignore)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Ignore, "Ignore")
+                        If Binary.FlagTest(CInt(DialogueMessage.Buttons), CInt(DialogueButtons.Retry)) = True Then DialogueMessage.ButtonsCustomText.Add(DialogueButtons.Retry, "Retry")
+
+                    End If
+
+                    oDialogue.AddButtons(DialogueMessage.ButtonsCustomText)
+
+                    ' The owner is chosen in this order: explicit parent, active MDI child, desktop.
+                    ' With no owner the window is made TopMost so that it is not left behind other
+                    ' windows.
+                    If oParentForm IsNot Nothing Then
+                        ans = oDialogue.ShowDialog(oParentForm)
+                    ElseIf (oApp IsNot Nothing AndAlso oApp.AppDesktop IsNot Nothing) Then
+                        If oApp.AppDesktop.ActiveMdiChild IsNot Nothing Then
+                            ans = oDialogue.ShowDialog(oApp.AppDesktop.ActiveMdiChild)
+                        Else
+                            ans = oDialogue.ShowDialog(oApp.AppDesktop)
+                        End If
+                    Else
+                        oDialogue.TopMost = True
+                        ans = oDialogue.ShowDialog()
+                    End If
+
+                    ' A timeout gives None, the same answer as a session that is not interactive.
+                    ' Callers such as YesNo then get neither Yes nor No.
+                    If oDialogue.TimedOut Then ans = DialogResult.None
+
+                    ' The caller's MessageObjects are taken out before the dialogue is disposed,
+                    ' so they stay usable and the same message can be shown again.
+                    oDialogue.FlowLayoutPanel1.Controls.Clear()
+
+                End Using
 
             Catch Ex As NORVORA.J2Errors.myAppException
                 ErrorMsg(Ex.Message)
