@@ -320,45 +320,48 @@ Public Class GPEProtocol
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Request received by Card Terminal!" & Environment.NewLine & "Processing Transaction!")
                     '' as soon as you get this confirmation back, stop trying to send any commands to the card terminal,
                     '' as iit is in the processing cycle. trying to send another command will do what to it?
-                    While stream.DataAvailable = False
-
-                        If KeyState(enumVKey.LCONTROL) AndAlso KeyState(enumVKey.SHIFT) Then
-                            Throw New Exception("User cancelled the transaction manually!")
-                        End If
-
-                        Threading.Thread.Sleep(200)
-                    End While
-
-                    ' Unlike GetAuthorisation, only one message is read after the acknowledgement,
-                    ' so activity messages are not skipped here.
-                    aRequest = New Byte(6000) {}
-                    intLen = 0
-                    If stream.CanRead Then
-                        Do
+                    Do
+                        While stream.DataAvailable = False
 
                             If KeyState(enumVKey.LCONTROL) AndAlso KeyState(enumVKey.SHIFT) Then
                                 Throw New Exception("User cancelled the transaction manually!")
                             End If
 
-                            If IsConnected(_TCPClient) = False Then
-                                Throw New Exception("TCP Client Disconnected!")
-                            End If
+                            Threading.Thread.Sleep(200)
+                        End While
 
-                            intBytesRead = stream.Read(aRequest, intLen, aRequest.Length - intLen)
+                        ' As in GetAuthorisation, activity messages are read past until the final
+                        ' response comes.
+                        aRequest = New Byte(6000) {}
+                        intLen = 0
+                        If stream.CanRead Then
+                            Do
 
-                            intLen += intBytesRead
-                        Loop Until aRequest(intLen - 1) = 3
+                                If KeyState(enumVKey.LCONTROL) AndAlso KeyState(enumVKey.SHIFT) Then
+                                    Throw New Exception("User cancelled the transaction manually!")
+                                End If
 
-                        ReDim Preserve aRequest(intLen - 1)
-                        GPEMessageList.Add(GPEMessage.ParseByteArray(aRequest))
-                    Else
-                        Throw New Exception("Cannot read from Network Stream!")
-                    End If
+                                If IsConnected(_TCPClient) = False Then
+                                    Throw New Exception("TCP Client Disconnected!")
+                                End If
 
-                    GPEMessage = GPEMessageList.Last
-                    If GPEMessage.CorrectlyFormatted = False Then
-                        Throw New Exception("Incorrectly formatted response!")
-                    End If
+                                intBytesRead = stream.Read(aRequest, intLen, aRequest.Length - intLen)
+
+                                intLen += intBytesRead
+                            Loop Until aRequest(intLen - 1) = 3
+
+                            ReDim Preserve aRequest(intLen - 1)
+                            GPEMessageList.Add(GPEMessage.ParseByteArray(aRequest))
+                        Else
+                            Throw New Exception("Cannot read from Network Stream!")
+                        End If
+
+                        GPEMessage = GPEMessageList.Last
+                        If GPEMessage.CorrectlyFormatted = False Then
+                            Throw New Exception("Incorrectly formatted response!")
+                        End If
+
+                    Loop While GPEMessage.IsActivityMessage
 
                     GPEMessageList.Add(GPEMessage.GetConfirmationMessage)
                     TempGPEMessage = GPEMessageList.Last

@@ -2,9 +2,9 @@
 ' It listens on 127.0.0.1 at the port given on its command line and, for each connection, reads
 ' a request frame and answers an acknowledgement. A sale or refund then gets two activity
 ' messages and a final response: approved up to 100.00 with an approval code and transaction
-' number of its own, declined above that. A reversal is accepted when it names a transaction
-' that this stand-in approved, else rejected. Last it reads the confirmation. Every frame
-' received and sent is printed.
+' number of its own, declined above that. A reversal gets an activity message, then is accepted
+' when it names a transaction that this stand-in approved, else rejected. Last it reads the
+' confirmation. Every frame received and sent is printed.
 Imports System.Globalization
 Imports System.Net
 Imports System.Net.Sockets
@@ -63,6 +63,7 @@ Public Module GPETerminal
         If Not oRequest.CorrectlyFormatted Then Return
         Send(oStream, "ACK")
         If oRequest.DataFields("M"c) = "REVERSAL" Then
+            Send(oStream, "ACTIVITY", "XReversing")
             Dim sTransactionNo As String = oRequest.DataFields("N"c)
             Dim sApprovalCode As String = Nothing
             If _Approved.TryGetValue(sTransactionNo, sApprovalCode) AndAlso sApprovalCode = oRequest.DataFields("U"c) Then
