@@ -68,15 +68,31 @@ Public Class XPayTests
     Public Sub Reversal_OfTheLastSaleSucceedsOnce()
         Dim oEvents As New List(Of String)
         Dim oXPay = NewTrustXPay(20D, oEvents)
+        oXPay.CashbackAount = 2D
         ClickWhenShown("Continue")
         Assert.True(oXPay.GetAuthorisation(False))
         ClickWhenShown("Continue")
         Assert.True(oXPay.GetReversal(False))
         Assert.Equal("PaymentReversal", oXPay.LastTransactionResponseObject.Root.@RequestType)
+        ' The sale's request and the reversal's both carry the cashback.
+        Assert.Equal(3, Split(oXPay.GetFullOperationDescription, "<CashbackAmount>2.00</CashbackAmount>").Length)
         ' The reversal is now the last authorised transaction, and the server knows no sale by its STAN.
         ClickWhenShown("Continue")
         Assert.False(oXPay.GetReversal(False))
         Assert.Equal("Progress 9: Original transaction not found", oEvents.Last)
+    End Sub
+
+    <Fact>
+    Public Sub Sale_UnderACommaDecimalCulture_SendsTheAmountWithAPoint()
+        Dim oCulture = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim oXPay = NewTrustXPay(12.5D, New List(Of String))
+            ClickWhenShown("Continue")
+            Assert.True(oXPay.GetAuthorisation(False))
+        Finally
+            Thread.CurrentThread.CurrentCulture = oCulture
+        End Try
     End Sub
 
     <Fact>

@@ -289,16 +289,17 @@ Public Module XPayMessage
         Else
             lResult.Root.SetAttributeValue("RequestType", "PaymentRefund")
         End If
-        ' F2 rounds to two decimals and uses the current culture's decimal separator. Single
-        ' throws unless there is exactly one TotalAmount element, and the blank template has
-        ' one.
-        lResult.Root.Elements("TotalAmount").Single.Value = Sale.ToString("F2")
+        ' F2 rounds to two decimals, with a point whatever the culture. Single throws unless
+        ' there is exactly one such element, and the blank template has one of each.
+        lResult.Root.Elements("TotalAmount").Single.Value = Sale.ToString("F2", Globalization.CultureInfo.InvariantCulture)
+        lResult.Root.Elements("CashbackAmount").Single.Value = Cashback.ToString("F2", Globalization.CultureInfo.InvariantCulture)
         Return lResult
     End Function
     Function GetReversalRequest(Sale As Decimal, Cashback As Decimal, STAN As String, ApprovalCode As String, lReturns As Boolean) As Xml.Linq.XDocument
         Dim lResult As Xml.Linq.XDocument = GetBlankCardServiceRequest()
         lResult.Root.SetAttributeValue("RequestType", "PaymentReversal")
-        lResult.Root.Elements("TotalAmount").Single.Value = Sale.ToString("F2")
+        lResult.Root.Elements("TotalAmount").Single.Value = Sale.ToString("F2", Globalization.CultureInfo.InvariantCulture)
+        lResult.Root.Elements("CashbackAmount").Single.Value = Cashback.ToString("F2", Globalization.CultureInfo.InvariantCulture)
         ' The STAN and ApprovalCode identify the transaction being reversed.
         lResult.Root.Elements("OriginalTransaction").Single.SetAttributeValue("STAN", STAN)
         lResult.Root.Elements("OriginalTransaction").Single.SetAttributeValue("ApprovalCode", ApprovalCode)
