@@ -20,14 +20,18 @@ Public Class GPETests
         Return iPort
     End Function
 
-    ''' <summary>A listener of the test's own that reads the request and answers with the bytes given, or nothing.</summary>
+    ''' <summary>A listener of the test's own that reads the request and answers with the bytes given, in two parts as a network may deliver them, or nothing.</summary>
     Friend Shared Function StartOwnTerminal(aReply As Byte()) As Integer
         Dim oListener As New TcpListener(IPAddress.Loopback, 0)
         oListener.Start()
         Task.Run(Sub()
                      Using oClient = oListener.AcceptTcpClient()
                          oClient.GetStream().Read(New Byte(6000) {}, 0, 6001)
-                         If aReply IsNot Nothing Then oClient.GetStream().Write(aReply, 0, aReply.Length)
+                         If aReply IsNot Nothing Then
+                             oClient.GetStream().Write(aReply, 0, 4)
+                             Thread.Sleep(300)
+                             oClient.GetStream().Write(aReply, 4, aReply.Length - 4)
+                         End If
                          Thread.Sleep(3000)
                      End Using
                      oListener.Stop()

@@ -121,6 +121,19 @@ Public Class XPayTests
     End Sub
 
     <Fact>
+    Public Sub ReplyArrivingInTwoParts_IsReadWhole_ForSaleAndReversal()
+        Dim aPayLoad = Text.Encoding.UTF8.GetBytes(<CardServiceResponse OverallResult="Success">
+                                                       <Terminal STAN="000001"/>
+                                                       <Tender><Authorisation ApprovalCode="123456" TimeStamp="2026-01-01T10:00:00"/></Tender>
+                                                   </CardServiceResponse>.ToString)
+        Dim aReply = Enumerable.Reverse(BitConverter.GetBytes(CUInt(aPayLoad.Length))).Concat(aPayLoad).ToArray
+        Dim oProtocol = NewProtocol(GPETests.StartOwnTerminal(aReply), New List(Of String))
+        Assert.True(oProtocol.GetAuthorisation(False))
+        oProtocol.Settings.MainChannelPortNumber = GPETests.StartOwnTerminal(aReply)
+        Assert.True(oProtocol.GetReversal(False))
+    End Sub
+
+    <Fact>
     Public Sub CashierCancelsWithLeftCtrlShift_AndTheMessagesAreLogged()
         Dim oEvents As New List(Of String)
         Dim oProtocol = NewProtocol(GPETests.StartOwnTerminal(Nothing), oEvents)

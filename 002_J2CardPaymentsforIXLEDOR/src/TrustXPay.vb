@@ -121,7 +121,7 @@ Public Class TrustXPay
                 ' DefaultIfEmpty supplies a blank Authorisation element, so a missing approval
                 ' code returns "" rather than Nothing. With several Authorisation elements, the
                 ' first one is used.
-                strAuthCode = oXMLTran.Root.Element("Tender").<Authorisation>.DefaultIfEmpty(<Authorisation ApprovalCode=""/>).@ApprovalCode
+                strAuthCode = oXMLTran.Root.<Tender>.<Authorisation>.DefaultIfEmpty(<Authorisation ApprovalCode=""/>).@ApprovalCode
             End If
 
             Return strAuthCode

@@ -51,11 +51,15 @@ Public Class XPayProtocol
                                 .LastOrDefault
 
     End Function
+    ''' <summary>
+    ''' A response without Tender or Authorisation, such as a cancelled one, has no TimeStamp
+    ''' and is ordered before those that have one.
+    ''' </summary>
     Public Function GetLastTransaction() As XDocument
 
         Return XPayMessageList _
                                 .Where(Function(f) f.Root.Name.LocalName.Equals("CardServiceResponse", StringComparison.InvariantCultureIgnoreCase)) _
-                                .OrderBy(Function(f) f.<CardServiceResponse>.Single.<Tender>.Single.<Authorisation>.Single.@<TimeStamp>) _
+                                .OrderBy(Function(f) f.<CardServiceResponse>.<Tender>.<Authorisation>.@<TimeStamp>) _
                                 .LastOrDefault
 
     End Function
@@ -132,7 +136,7 @@ Public Class XPayProtocol
                             If (Not IsConnected(oClient)) Then Throw New Exception("TCP Client Disconnected!")
                             Dim iBytesRead As Integer = ns.Read(baDataReceived, baLen, baDataReceived.Length - baLen)
                             baLen = baLen + iBytesRead
-                        Loop While XPayMessage.AllDataReceived(baDataReceived)
+                        Loop Until XPayMessage.AllDataReceived(baDataReceived.Take(baLen).ToArray)
 
                         ' Only the bytes actually read are used, and the first four (the
                         ' length prefix) are skipped before UTF-8 decoding.
@@ -249,7 +253,7 @@ Public Class XPayProtocol
                             If (Not IsConnected(oClient)) Then Throw New Exception("TCP Client Disconnected!")
                             Dim iBytesRead As Integer = ns.Read(baDataReceived, baLen, baDataReceived.Length - baLen)
                             baLen = baLen + iBytesRead
-                        Loop While XPayMessage.AllDataReceived(baDataReceived)
+                        Loop Until XPayMessage.AllDataReceived(baDataReceived.Take(baLen).ToArray)
 
                         Dim sXpayLoad As XDocument = XDocument.Parse(Encoding.UTF8.GetString(baDataReceived.Take(baLen).Skip(4).ToArray))
                         XPayMessageList.Add(sXpayLoad)

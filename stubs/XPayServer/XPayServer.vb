@@ -2,8 +2,8 @@
 ' It listens on 127.0.0.1 at the main port (11143 unless the command line names another) for
 ' CardServiceRequests framed by a four-byte big-endian length. For each one it connects to the
 ' caller's aux port (11144 unless named second) to show the amount on the CashierDisplay and to
-' ask a GetMenu question, then answers on the main channel. The second menu item declines, and
-' so does an amount above 100.00; a PaymentReversal succeeds only when it names a sale or refund
+' ask a GetMenu question, then answers on the main channel. The second menu item declines, with
+' no Tender in the answer, and so does an amount above 100.00; a PaymentReversal succeeds only when it names a sale or refund
 ' that this stand-in approved. It prints what it receives and sends.
 Imports System.Globalization
 Imports System.Net
@@ -112,7 +112,7 @@ Public Module XPayServer
             _Approved(sSTAN) = sApprovalCode
         End If
         If sResult <> "Success" Then sApprovalCode = ""
-        Return New XDocument(New XDeclaration("1.0", "UTF-8", Nothing),
+        Dim oResponse As New XDocument(New XDeclaration("1.0", "UTF-8", Nothing),
                              <CardServiceResponse RequestType=<%= sRequestType %> ApplicationSender="XPayStandIn" WorkstationID="" RequestID=<%= oRequest.Root.@RequestID %> OverallResult=<%= sResult %>>
                                  <Terminal TerminalID="STANDIN1" STAN=<%= sSTAN %>/>
                                  <Tender>
@@ -121,6 +121,9 @@ Public Module XPayServer
                                          ExpiryDate=<%= Date.Today.AddYears(2).ToString("MMyy") %> TimeStamp=<%= Date.Now.ToString("yyyy-MM-ddTHH:mm:ss.fff") %>/>
                                  </Tender>
                              </CardServiceResponse>)
+        ' Declined at the menu, the operation ends before a card is tendered: no Tender element.
+        If iMenuAnswer = 2 Then oResponse.Root.<Tender>.Remove()
+        Return oResponse
     End Function
 
 End Module
