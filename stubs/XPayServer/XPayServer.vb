@@ -3,8 +3,9 @@
 ' CardServiceRequests framed by a four-byte big-endian length. For each one it connects to the
 ' caller's aux port (11144 unless named second) to show the amount on the CashierDisplay and to
 ' ask a GetMenu question, then answers on the main channel. The second menu item declines, with
-' no Tender in the answer, and so does an amount above 100.00; a PaymentReversal succeeds only when it names a sale or refund
-' that this stand-in approved. It prints what it receives and sends.
+' no Tender in the answer, and so does an amount above 100.00; a PaymentReversal succeeds only
+' when it names a sale or refund that this stand-in approved. It prints what it receives and
+' sends.
 Imports System.Globalization
 Imports System.Net
 Imports System.Net.Sockets
