@@ -95,21 +95,19 @@ Public Class XPayProtocol
                     Dim baDataReceived(-1) As Byte
                     Dim baLen As Integer = 0
                     ' The reply block is fixed at 8193 bytes and is never grown.
-                    Const K_MAX_LENGTH_OF_DATA_RECEIVED_BLOCK As Integer = 8192 + 1 '8KB+ 1
+                    Const K_MAX_LENGTH_OF_DATA_RECEIVED_BLOCK As Integer = K_BufferSize + 1 '8KB+ 1
 
 
                     Dim xdResponse As XDocument = Nothing
 
-                    Dim xDoc As XDocument = XPayMessage.GetSaleRequest(TenderedAmount, CashbackAount, lReturns)
-                    XPayMessageList.Add(xDoc)
-
-                    Dim sRequest As XDocument = XPayMessageList.Last
+                    Dim xdRequest As XDocument = XPayMessage.GetSaleRequest(TenderedAmount, CashbackAount, lReturns)
+                    XPayMessageList.Add(xdRequest)
 
 
                     If Not ns.CanWrite Then Throw New Exception("Cannot write to Network Stream!")
                     'SendRequest
                     Dim baMsgNext As Byte()
-                    baDataReceived = sRequest.ToXMLString.ToByteArray
+                    baDataReceived = xdRequest.ToXMLString.ToByteArray
                     ' The prefix counts only the payload, as a four-byte unsigned length sent
                     ' big-endian; a 300-byte payload goes out as 00 00 01 2C.
                     baMsgNext = BitConverter.GetBytes(CType(baDataReceived.Length, UInt32)) '00000014
@@ -140,8 +138,7 @@ Public Class XPayProtocol
 
                         ' Only the bytes actually read are used, and the first four (the
                         ' length prefix) are skipped before UTF-8 decoding.
-                        Dim sXpayLoad As XDocument = XDocument.Parse(Encoding.UTF8.GetString(baDataReceived.Take(baLen).Skip(4).ToArray))
-                        XPayMessageList.Add(sXpayLoad)
+                        XPayMessageList.Add(XDocument.Parse(Encoding.UTF8.GetString(baDataReceived.Take(baLen).Skip(4).ToArray)))
                     Else
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
@@ -203,7 +200,7 @@ Public Class XPayProtocol
 
                     Dim baDataReceived(-1) As Byte
                     Dim baLen As Integer = 0
-                    Const K_MAX_LENGTH_OF_DATA_RECEIVED_BLOCK As Integer = 8192 + 1 '8KB+ 1
+                    Const K_MAX_LENGTH_OF_DATA_RECEIVED_BLOCK As Integer = K_BufferSize + 1 '8KB+ 1
 
 
                     Dim xdResponse As XDocument = Nothing
@@ -222,16 +219,14 @@ Public Class XPayProtocol
                     Dim sApprovalCode As String = xdLastAuthorisedTransaction.Elements("CardServiceResponse").Single.Elements("Tender").Single.Elements("Authorisation").Single.@<ApprovalCode>
                     If StringExtensions.IsNullOrEmpty(sApprovalCode) Then Throw New Exception("ApprovalCode Not found in the last authorised transaction!")
 
-                    Dim xDoc As XDocument = XPayMessage.GetReversalRequest(TenderedAmount, CashbackAount, sSTAN, sApprovalCode, lReturns)
-                    XPayMessageList.Add(xDoc)
-
-                    Dim sRequest As XDocument = XPayMessageList.Last
+                    Dim xdRequest As XDocument = XPayMessage.GetReversalRequest(TenderedAmount, CashbackAount, sSTAN, sApprovalCode, lReturns)
+                    XPayMessageList.Add(xdRequest)
 
 
                     If Not ns.CanWrite Then Throw New Exception("Cannot write to Network Stream!")
                     'SendRequest
                     Dim baMsgNext As Byte()
-                    baDataReceived = sRequest.ToXMLString.ToByteArray
+                    baDataReceived = xdRequest.ToXMLString.ToByteArray
                     baMsgNext = BitConverter.GetBytes(CType(baDataReceived.Length, UInt32)) '00000014
                     If BitConverter.IsLittleEndian Then
                         Array.Reverse(baMsgNext)
@@ -255,8 +250,7 @@ Public Class XPayProtocol
                             baLen = baLen + iBytesRead
                         Loop Until XPayMessage.AllDataReceived(baDataReceived.Take(baLen).ToArray)
 
-                        Dim sXpayLoad As XDocument = XDocument.Parse(Encoding.UTF8.GetString(baDataReceived.Take(baLen).Skip(4).ToArray))
-                        XPayMessageList.Add(sXpayLoad)
+                        XPayMessageList.Add(XDocument.Parse(Encoding.UTF8.GetString(baDataReceived.Take(baLen).Skip(4).ToArray)))
                     Else
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
@@ -388,7 +382,7 @@ Public Class XPayProtocol
 
         Dim xdResponse As XDocument = XPayMessage.GetBlankDeviceResponse()
         If xeRequest.<Input>.Single.<Command>.Value.ToUpperInvariant = "GetMenu".ToUpperInvariant Then
-            Dim fs As New J2_Dialogue.J2Dialogue.myDialogueMessage
+            Dim oMenu As New J2_Dialogue.J2Dialogue.myDialogueMessage
 
             ' TextLine elements with attributes are the menu choices; those without are the
             ' prompt text.
@@ -398,23 +392,23 @@ Public Class XPayProtocol
 
                 ' Menu item n maps to button flag 2^n, so item 3 becomes 8. A non-numeric
                 ' MenuItem throws on conversion.
-                Dim sMenuItem As Integer = xeMenuItem.@<MenuItem>
-                Dim dbTag As DialogueButtons = CType(Math.Pow(2, sMenuItem), DialogueButtons)
-                fs.ButtonsCustomText.Add(dbTag, xeMenuItem.Value)
+                Dim iMenuItem As Integer = xeMenuItem.@<MenuItem>
+                Dim dbTag As DialogueButtons = CType(Math.Pow(2, iMenuItem), DialogueButtons)
+                oMenu.ButtonsCustomText.Add(dbTag, xeMenuItem.Value)
             Next xeMenuItem
 
-            fs.Icon = DialogueIcon.Question
-            fs.MessageText = String.Join(Environment.NewLine, xeRequest.<Output>.Single.Elements.Where(Function(f) f.Name.LocalName.Equals("TextLine", StringComparison.InvariantCultureIgnoreCase) AndAlso Not f.HasAttributes).Select(Function(f) (f.Value.Trim)).ToArray)
+            oMenu.Icon = DialogueIcon.Question
+            oMenu.MessageText = String.Join(Environment.NewLine, xeRequest.<Output>.Single.Elements.Where(Function(f) f.Name.LocalName.Equals("TextLine", StringComparison.InvariantCultureIgnoreCase) AndAlso Not f.HasAttributes).Select(Function(f) (f.Value.Trim)).ToArray)
             ' TimeOut is in seconds, so 30 gives 30000 ms. The result is raised to at least 1,
             ' and InNumber subtracts 1, so a result of 1 or below sends 0.
-            Dim bsResponse As Integer = Math.Max(GenDialogue(fs, Nothing, CInt(CInt(xeRequest.<Input>.Single.<Command>.@<TimeOut>) * 1000)), 1)
+            Dim iAnswer As Integer = Math.Max(GenDialogue(oMenu, Nothing, CInt(xeRequest.<Input>.Single.<Command>.@<TimeOut>) * 1000), 1)
 
             'XPay Manual 6.8.1 Response Values InNumber is binary string base 16! Pah!
             xdResponse.Root.@<RequestType> = "Input"
             xdResponse.Root.<Output>.Single.@<OutResult> = "Success"
             xdResponse.Root.Add(<Input InDeviceTarget='CashierKeyboard' InResult='Success'>
                                         <InputValue>
-                                            <InNumber><%= bsResponse - 1 %></InNumber>
+                                            <InNumber><%= iAnswer - 1 %></InNumber>
                                         </InputValue>
                                     </Input>)
 
