@@ -185,14 +185,7 @@ Public Class HSBC_GPE
     ''' </summary>
     Public ReadOnly Property LastTransactionResponseObject As GPEMessage
         Get
-            Dim oTran As GPEMessage = Nothing
-
-            Dim oLastTran As GPEMessage = _GPEProtocol.GetLastTransaction
-            If Not oLastTran Is Nothing Then
-                oTran = oLastTran
-            End If
-
-            Return oTran
+            Return _GPEProtocol.GetLastTransaction
         End Get
     End Property
 

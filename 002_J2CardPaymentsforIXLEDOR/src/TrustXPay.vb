@@ -189,14 +189,7 @@ Public Class TrustXPay
     ''' </summary>
     Public ReadOnly Property LastTransactionResponseObject As XDocument
         Get
-            Dim oXMLTran As XDocument = Nothing
-
-            Dim oLastTran As XDocument = _XPayProtocol.GetLastTransaction
-            If Not oLastTran Is Nothing Then
-                oXMLTran = oLastTran
-            End If
-
-            Return oXMLTran
+            Return _XPayProtocol.GetLastTransaction
         End Get
     End Property
 
