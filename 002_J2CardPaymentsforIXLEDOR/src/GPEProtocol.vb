@@ -86,18 +86,18 @@ Public Class GPEProtocol
 
                     aRequest = {}
                     Dim intLen As Integer = 0
-                    Dim GPEMessage As GPEMessage = Nothing
-                    Dim TempGPEMessage As GPEMessage
+                    Dim oReceivedMessage As GPEMessage = Nothing
+                    Dim oSentMessage As GPEMessage
                     Dim intBytesRead As Integer
 
                     GPEMessageList.Add(GPEMessage.GetSaleRequest(TenderedAmount, CashbackAount, lReturns))
 
-                    TempGPEMessage = GPEMessageList.Last
+                    oSentMessage = GPEMessageList.Last
                     If stream.CanWrite Then
-                        aRequest = TempGPEMessage.GetRequestByteArray
+                        aRequest = oSentMessage.GetRequestByteArray
                         stream.Write(aRequest, 0, aRequest.Length)
                         ' Processed is set only after the write returns without throwing.
-                        TempGPEMessage.Processed = True
+                        oSentMessage.Processed = True
                     Else
                         Throw New Exception("Cannot write to Network Stream!")
                     End If
@@ -144,9 +144,9 @@ Public Class GPEProtocol
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
 
-                    GPEMessage = GPEMessageList.Last
-                    If GPEMessage.CorrectlyFormatted = False Then
-                        Throw New Exception("Confirmation Response is not correctly formatted!" & Environment.NewLine & GPEMessage.ErrorMessage)
+                    oReceivedMessage = GPEMessageList.Last
+                    If oReceivedMessage.CorrectlyFormatted = False Then
+                        Throw New Exception("Confirmation Response is not correctly formatted!" & Environment.NewLine & oReceivedMessage.ErrorMessage)
                     End If
 
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Request received by Card Terminal!" & Environment.NewLine & "Processing Transaction!")
@@ -186,24 +186,24 @@ Public Class GPEProtocol
                             Throw New Exception("Cannot read from Network Stream!")
                         End If
 
-                        GPEMessage = GPEMessageList.Last
-                        If GPEMessage.CorrectlyFormatted = False Then
+                        oReceivedMessage = GPEMessageList.Last
+                        If oReceivedMessage.CorrectlyFormatted = False Then
                             Throw New Exception("Incorrectly formatted response!")
                         End If
 
-                    Loop While GPEMessage.IsActivityMessage
+                    Loop While oReceivedMessage.IsActivityMessage
 
                     ' The confirmation is built from the final response and must be written back
                     ' before the connection closes.
-                    GPEMessageList.Add(GPEMessage.GetConfirmationMessage)
-                    TempGPEMessage = GPEMessageList.Last
+                    GPEMessageList.Add(oReceivedMessage.GetConfirmationMessage)
+                    oSentMessage = GPEMessageList.Last
                     If stream.CanWrite Then
-                        aRequest = TempGPEMessage.GetConfirmationByteArray
+                        aRequest = oSentMessage.GetConfirmationByteArray
                         stream.Write(aRequest, 0, aRequest.Length)
                     Else
                         Throw New Exception("Cannot write to Newtowk Stream!")
                     End If
-                    TempGPEMessage.Processed = True
+                    oSentMessage.Processed = True
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Confirmed back receipt of message")
 
                     ' Closed explicitly before the reversal result is reported; the Using blocks
@@ -252,27 +252,27 @@ Public Class GPEProtocol
 
                     aRequest = {}
                     Dim intLen As Integer = 0
-                    Dim GPEMessage As GPEMessage = Nothing
-                    Dim TempGPEMessage As GPEMessage
+                    Dim oReceivedMessage As GPEMessage = Nothing
+                    Dim oSentMessage As GPEMessage
                     Dim intBytesRead As Integer
 
                     ' Reads the list left by the previous GetAuthorisation, which this method
                     ' never clears; GetAuthorisation clears it at the start, so only the most
                     ' recent authorisation run can be reversed.
-                    Dim FirstGPEMessage As GPEMessage = GetLastAuthorisedTransaction()
-                    If FirstGPEMessage Is Nothing Then
+                    Dim oLastAuthorised As GPEMessage = GetLastAuthorisedTransaction()
+                    If oLastAuthorised Is Nothing Then
                         Throw New Exception("Could not find the last authorised transaction sale!")
                     End If
 
                     ' The refund is built from the found transaction but uses the current
                     ' TenderedAmount and CashbackAount.
-                    GPEMessageList.Add(FirstGPEMessage.GetRefundRequest(TenderedAmount, CashbackAount))
+                    GPEMessageList.Add(oLastAuthorised.GetRefundRequest(TenderedAmount, CashbackAount))
 
-                    TempGPEMessage = GPEMessageList.Last
+                    oSentMessage = GPEMessageList.Last
                     If stream.CanWrite Then
-                        aRequest = TempGPEMessage.GetRequestByteArray
+                        aRequest = oSentMessage.GetRequestByteArray
                         stream.Write(aRequest, 0, aRequest.Length)
-                        TempGPEMessage.Processed = True
+                        oSentMessage.Processed = True
                     Else
                         Throw New Exception("Cannot write to Network Stream!")
                     End If
@@ -312,9 +312,9 @@ Public Class GPEProtocol
                         Throw New Exception("Cannot read from Network Stream!")
                     End If
 
-                    GPEMessage = GPEMessageList.Last
-                    If GPEMessage.CorrectlyFormatted = False Then
-                        Throw New Exception("Confirmation Response is not correctly formatted!" & Environment.NewLine & GPEMessage.ErrorMessage)
+                    oReceivedMessage = GPEMessageList.Last
+                    If oReceivedMessage.CorrectlyFormatted = False Then
+                        Throw New Exception("Confirmation Response is not correctly formatted!" & Environment.NewLine & oReceivedMessage.ErrorMessage)
                     End If
 
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Request received by Card Terminal!" & Environment.NewLine & "Processing Transaction!")
@@ -356,22 +356,22 @@ Public Class GPEProtocol
                             Throw New Exception("Cannot read from Network Stream!")
                         End If
 
-                        GPEMessage = GPEMessageList.Last
-                        If GPEMessage.CorrectlyFormatted = False Then
+                        oReceivedMessage = GPEMessageList.Last
+                        If oReceivedMessage.CorrectlyFormatted = False Then
                             Throw New Exception("Incorrectly formatted response!")
                         End If
 
-                    Loop While GPEMessage.IsActivityMessage
+                    Loop While oReceivedMessage.IsActivityMessage
 
-                    GPEMessageList.Add(GPEMessage.GetConfirmationMessage)
-                    TempGPEMessage = GPEMessageList.Last
+                    GPEMessageList.Add(oReceivedMessage.GetConfirmationMessage)
+                    oSentMessage = GPEMessageList.Last
                     If stream.CanWrite Then
-                        aRequest = TempGPEMessage.GetConfirmationByteArray
+                        aRequest = oSentMessage.GetConfirmationByteArray
                         stream.Write(aRequest, 0, aRequest.Length)
                     Else
                         Throw New Exception("Cannot write to Newtowk Stream!")
                     End If
-                    TempGPEMessage.Processed = True
+                    oSentMessage.Processed = True
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Confirmed back receipt of message")
 
                     stream.Close()
@@ -380,10 +380,10 @@ Public Class GPEProtocol
 
                     ' The outcome of the reversal is reported only through Progress; the return
                     ' value is still True when the terminal rejects it.
-                    If GPEMessage.Response = enumResponse.Accepted Then
+                    If oReceivedMessage.Response = enumResponse.Accepted Then
                         RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Success, "Reversal Authorised")
                     Else
-                        RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Error, $"Rejected ({GPEMessage.DataFields("R"c)})")
+                        RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Error, $"Rejected ({oReceivedMessage.DataFields("R"c)})")
                     End If
 
                 End Using
