@@ -1,6 +1,6 @@
 ''' <summary>
-''' NotApplicable (99) is returned when no transaction exists. The shown TrustXPay code only
-''' produces Accepted or NotApplicable.
+''' NotApplicable (99) is returned when no transaction exists. TrustXPay only produces
+''' Accepted or NotApplicable.
 ''' </summary>
 Public Enum enumAEVIResponse As Integer
     Accepted = 1

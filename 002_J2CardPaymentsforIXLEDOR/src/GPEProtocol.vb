@@ -206,8 +206,7 @@ Public Class GPEProtocol
                     oSentMessage.Processed = True
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Confirmed back receipt of message")
 
-                    ' Closed explicitly before the reversal result is reported; the Using blocks
-                    ' would also dispose them.
+                    ' Closed explicitly; the Using blocks would also dispose them.
                     stream.Close()
                     _TCPClient.Close()
 
