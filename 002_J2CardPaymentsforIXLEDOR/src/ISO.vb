@@ -62,12 +62,12 @@ Module ISO
 			Member_End = Member_Carriage_End
 		End Sub
 
-		Public Shared ReadOnly CHR_CARRIAGE_START As String = ((vbCr)(0))
-		Public Shared ReadOnly CHR_CARRIAGE_END As String = ((vbCr)(0))
+		Public Shared ReadOnly CHR_CARRIAGE_START As String = vbCr
+		Public Shared ReadOnly CHR_CARRIAGE_END As String = vbCr
 
 		Public Shared ReadOnly CHR_FS_START As String = ControlChars.Cr
 
-		Public Shared ReadOnly CHR_FS_END As String = ((vbCr)(0))
+		Public Shared ReadOnly CHR_FS_END As String = vbCr
 
 		Public Shared ReadOnly CHR_RECORD_START As String = vbCr
 
