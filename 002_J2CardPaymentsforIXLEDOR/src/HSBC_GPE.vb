@@ -62,7 +62,7 @@ Public Class HSBC_GPE
         End Set
     End Property
 
-    ''' <summary>number of miliseconds this class can wait while reading from socket stream.</summary>
+    ''' <summary>number of seconds this class can wait while reading from socket stream.</summary>
     Public Property ReceiveTimeout As Integer
         Get
             Return _GPEProtocol.ReceiveTimeout
@@ -72,7 +72,7 @@ Public Class HSBC_GPE
         End Set
     End Property
 
-    ''' <summary>number of miliseconds this class can wait while sending data from socket stream.</summary>
+    ''' <summary>number of seconds this class can wait while sending data from socket stream.</summary>
     Public Property SendTimeout As Integer
         Get
             Return _GPEProtocol.SendTimeout
