@@ -71,18 +71,18 @@ Public Class GPEProtocol
 
             ' The constructor connects straight away; an unreachable terminal throws here and the
             ' method returns False.
-            Using _TCPClient As New System.Net.Sockets.TcpClient(CardTerminalNameOrIP, CardTerminalListeningPort)
+            Using oTCPClient As New System.Net.Sockets.TcpClient(CardTerminalNameOrIP, CardTerminalListeningPort)
 
                 ' The properties hold seconds and the socket wants milliseconds, e.g. 120 becomes
                 ' 120000.
-                _TCPClient.ReceiveTimeout = ReceiveTimeout * 1000
-                _TCPClient.SendTimeout = SendTimeout * 1000
+                oTCPClient.ReceiveTimeout = ReceiveTimeout * 1000
+                oTCPClient.SendTimeout = SendTimeout * 1000
 
-                If IsConnected(_TCPClient) = False Then
+                If IsConnected(oTCPClient) = False Then
                     Throw New Exception("TCP Client Not connected!")
                 End If
 
-                Using stream As NetworkStream = _TCPClient.GetStream()
+                Using stream As NetworkStream = oTCPClient.GetStream()
 
                     aRequest = {}
                     Dim intLen As Integer = 0
@@ -126,7 +126,7 @@ Public Class GPEProtocol
                                 Throw New Exception("User cancelled the transaction manually!")
                             End If
 
-                            If IsConnected(_TCPClient) = False Then
+                            If IsConnected(oTCPClient) = False Then
                                 Throw New Exception("TCP Client Disconnected!")
                             End If
 
@@ -171,7 +171,7 @@ Public Class GPEProtocol
                                     Throw New Exception("User cancelled the transaction manually!")
                                 End If
 
-                                If IsConnected(_TCPClient) = False Then
+                                If IsConnected(oTCPClient) = False Then
                                     Throw New Exception("TCP Client Disconnected!")
                                 End If
 
@@ -208,7 +208,7 @@ Public Class GPEProtocol
 
                     ' Closed explicitly; the Using blocks would also dispose them.
                     stream.Close()
-                    _TCPClient.Close()
+                    oTCPClient.Close()
 
                 End Using
             End Using
@@ -238,16 +238,16 @@ Public Class GPEProtocol
         Try
             RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "")
 
-            Using _TCPClient As New System.Net.Sockets.TcpClient(CardTerminalNameOrIP, CardTerminalListeningPort)
+            Using oTCPClient As New System.Net.Sockets.TcpClient(CardTerminalNameOrIP, CardTerminalListeningPort)
 
-                _TCPClient.ReceiveTimeout = ReceiveTimeout * 1000
-                _TCPClient.SendTimeout = SendTimeout * 1000
+                oTCPClient.ReceiveTimeout = ReceiveTimeout * 1000
+                oTCPClient.SendTimeout = SendTimeout * 1000
 
-                If IsConnected(_TCPClient) = False Then
+                If IsConnected(oTCPClient) = False Then
                     Throw New Exception("TCP Client Not connected!")
                 End If
 
-                Using stream As NetworkStream = _TCPClient.GetStream()
+                Using stream As NetworkStream = oTCPClient.GetStream()
 
                     aRequest = {}
                     Dim intLen As Integer = 0
@@ -295,7 +295,7 @@ Public Class GPEProtocol
                                 Throw New Exception("User cancelled the transaction manually!")
                             End If
 
-                            If IsConnected(_TCPClient) = False Then
+                            If IsConnected(oTCPClient) = False Then
                                 Throw New Exception("TCP Client Disconnected!")
                             End If
 
@@ -340,7 +340,7 @@ Public Class GPEProtocol
                                     Throw New Exception("User cancelled the transaction manually!")
                                 End If
 
-                                If IsConnected(_TCPClient) = False Then
+                                If IsConnected(oTCPClient) = False Then
                                     Throw New Exception("TCP Client Disconnected!")
                                 End If
 
@@ -374,7 +374,7 @@ Public Class GPEProtocol
                     RaiseEvent Progress(CommonEnumsAndConstants.enumLogType.Warning, "Confirmed back receipt of message")
 
                     stream.Close()
-                    _TCPClient.Close()
+                    oTCPClient.Close()
 
 
                     ' The outcome of the reversal is reported only through Progress; the return
